@@ -50,8 +50,48 @@ Public Class Main
     Dim factory As JalneRex.IImagingFactory
 
     ''' <summary>
-    ''' Shows the chooser modally, then lists pictures in the saved folder, its subfolders and
-    ''' theirs, two levels deep only.
+    ''' Lays the widget out for the form factor, loads its background and lists the pictures, then
+    ''' returns to the picture shown last where it is still in the list.
+    ''' </summary>
+    Public Sub Init(ByVal ResourcePath As String, ByVal FFactor As System.Drawing.Rectangle)
+        If FFactor = QVGAScreen Or FFactor = WQVGAScreen Or FFactor = SquareScreen Then
+            WidgetRect = New Rectangle(0, 0, 240, 180)
+        ElseIf FFactor = HVGAScreen Then
+            WidgetRect = New Rectangle(0, 0, 320, 240)
+        ElseIf FFactor = VGAScreen Or FFactor = WVGAScreen Then
+            WidgetRect = New Rectangle(0, 0, 480, 360)
+        Else
+            Exit Sub
+        End If
+        ResPath = ResourcePath
+        FormFactor = FFactor
+        PicBox = New Rectangle(WidgetRect.Width \ 8, WidgetRect.Height \ 12, WidgetRect.Width * 3 \ 4, WidgetRect.Height * 5 \ 6)
+        ' The background is drawn through IImage.Draw, so it is in RECT form.
+        menRect = New Rectangle(0, 0, WidgetRect.Width, WidgetRect.Height)
+        btnMonthPrev = New Rectangle(0, PicBox.Y, PicBox.X, PicBox.Height)
+        btnMonthNext = New Rectangle(PicBox.Right, PicBox.Y, WidgetRect.Width - PicBox.Right, PicBox.Height)
+        Try
+            factory = CreateObject("Imaging.ImagingFactory")
+            factory.CreateImageFromFile(ResourcePath & "calendarbg.png", calendarbg)
+        Catch ex As Exception
+
+        End Try
+        MenuCount = 1
+        MenuTitles = New String() {"Set Pictures Folder"}
+        MenuCommands = New String() {"SetPixFolder"}
+
+        ListPictures()
+        Try
+            Dim rk As RegistryKey = Registry.LocalMachine.OpenSubKey("Software\CalleBex\Widgets\MyPix")
+            If rk.GetValue("PicIndex") < Pictures.Length Then PicIndex = rk.GetValue("PicIndex")
+            rk = Nothing
+        Catch ex As Exception
+
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Shows the chooser modally, then lists the pictures of the chosen folder.
     ''' </summary>
     Public Sub SetPixFolder()
 
@@ -59,7 +99,21 @@ Public Class Main
 
         Try
             mySetPix.ShowDialog()
+            ListPictures()
+        Catch ex As Exception
 
+        End Try
+
+        mySetPix = Nothing
+
+    End Sub
+
+    ''' <summary>
+    ''' Lists pictures in the saved folder, its subfolders and theirs, two levels deep only.
+    ''' </summary>
+    Private Sub ListPictures()
+
+        Try
             Dim rk As RegistryKey
             Try
                 rk = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\CalleBex\Widgets\MyPix")
@@ -68,7 +122,7 @@ Public Class Main
                 MyPictures = rk.GetValue("MyPictures")
                 rk = Nothing
             Catch ex As Exception
-                MyPictures = AYGSHELL.GetSpecialFolder(AYGSHELL.CSIDL_MYPICTURES)
+                MyPictures = AYGSHELL.GetSpecialFolder(AYGSHELL.CSIDL_MY_PICTURES)
             End Try
 
 
@@ -122,8 +176,6 @@ Public Class Main
 
         ' PicIndex held the count, so it is reset to show the first picture.
         PicIndex = 0
-
-        mySetPix = Nothing
 
     End Sub
 

@@ -251,8 +251,8 @@ Public Module Main
     End Function
     Public Sub CheckLanguage()
         ' Folder paths come from the shell, so localized folder names are picked up.
-        WindowsFolder = JalneRex.AYGSHELL.GetSpecialFolder(JalneRex.AYGSHELL.CSIDL.CSIDL_WINDOWS)
-        WindowsStartMenuFolder = JalneRex.AYGSHELL.GetSpecialFolder(JalneRex.AYGSHELL.CSIDL.CSIDL_PROGRAMS)
+        WindowsFolder = JalneRex.AYGSHELL.GetSpecialFolder(JalneRex.AYGSHELL.CSIDL_WINDOWS)
+        WindowsStartMenuFolder = JalneRex.AYGSHELL.GetSpecialFolder(JalneRex.AYGSHELL.CSIDL_PROGRAMS)
         ' Only the first two folder levels are kept, wrapped in backslashes. For example,
         ' "\Windows\Start Menu\Programs" becomes "\Windows\Start Menu\". A rooted path needs at
         ' least two segments after the root, or ch(2) throws.
@@ -530,7 +530,7 @@ Public Module Main
             If Returncount <= 0 And Not icooutl(0) <> IntPtr.Zero Then
                 Try
                     hLib = Main.LoadLibrary(FileName)
-                    icooutl(0) = JalneRex.ShellIcon.LoadImage(hLib, IconIndex, JalneRex.ShellIcon.ImageType.IMAGE_ICON, IconSize, IconSize, 0)
+                    icooutl(0) = JalneRex.ShellIcon.LoadImage(hLib, IconIndex, JalneRex.ShellIcon.ImageType.Icon, IconSize, IconSize, 0)
                     If icooutl(0) = IntPtr.Zero Then
                         iconsc = JalneRex.ShellIcon.GetLargeIcon(FileName)
                     Else

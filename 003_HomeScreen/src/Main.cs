@@ -67,13 +67,75 @@ namespace HomeScreen
         private IImagingFactory factory;
 
         /// <summary>
+        /// Lays the widget out for the form factor from its 240 wide layout, loads its images and
+        /// reads back the weather settings that Update writes.
+        /// </summary>
+        public void Init(string ResourcePath, Rectangle FFactor)
+        {
+            if (!(FFactor == QVGAScreen | FFactor == WQVGAScreen | FFactor == SquareScreen | FFactor == HVGAScreen | FFactor == VGAScreen | FFactor == WVGAScreen))
+                return;
+            FormFactor = FFactor;
+            ResPath = ResourcePath;
+            WidgetRect = new Rectangle(0, 0, FFactor.Width, Scaled(110));
+            // The images are drawn through IImage.Draw, so these are in RECT form: the clock
+            // background, the hour and minute digits, and the weather icon.
+            SysIcnsRect = new Rectangle[] {
+                new Rectangle(0, 0, WidgetRect.Width, WidgetRect.Height),
+                new Rectangle(Scaled(8), Scaled(8), Scaled(38), Scaled(58)),
+                new Rectangle(Scaled(40), Scaled(8), Scaled(70), Scaled(58)),
+                new Rectangle(Scaled(78), Scaled(8), Scaled(108), Scaled(58)),
+                new Rectangle(Scaled(110), Scaled(8), Scaled(140), Scaled(58)),
+                new Rectangle(Scaled(164), Scaled(4), Scaled(228), Scaled(68)) };
+            DateStringX = Scaled(8);
+            DateStringY = Scaled(62);
+            TempX = Scaled(150);
+            TempY = Scaled(72);
+            HiLoX = Scaled(196);
+            HiLoY = Scaled(72);
+            Font1Size = Scaled(8);
+            Font2Size = Scaled(14);
+            Font3Size = Scaled(10);
+            clockImgL = new IImage[14];
+            clockImgR = new IImage[10];
+            try
+            {
+                factory = (IImagingFactory)Interaction.CreateObject("Imaging.ImagingFactory", "");
+                factory.CreateImageFromFile(ResourcePath + "clockbg.png", out clockBG);
+                for (int i = 0; i < 14; i++)
+                    factory.CreateImageFromFile(ResourcePath + "clockl" + i + ".png", out clockImgL[i]);
+                for (int i = 0; i < 10; i++)
+                    factory.CreateImageFromFile(ResourcePath + "clockr" + i + ".png", out clockImgR[i]);
+            }
+            catch (Exception ex)
+            {
+                ProjectData.SetProjectError(ex);
+                ProjectData.ClearProjectError();
+            }
+            Microsoft.Win32.RegistryKey registryKey = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("Software\\CalleBex\\Widgets\\HomeScreen");
+            WeatherInterval = Conversions.ToInteger(registryKey.GetValue("WeatherInterval", 15));
+            WeatherZip = Conversions.ToString(registryKey.GetValue("WeatherZip", ""));
+            TempUnit = Conversions.ToString(registryKey.GetValue("TempUnit", "F"));
+            UpdateTimeNext = DateTime.Now;
+            MenuCount = 3;
+            MenuTitles = new string[] { "Set Weather Location", "Set Weather Interval", "Set Temperature Unit" };
+            MenuCommands = new string[] { "SetWeatherZip", "SetWeatherInterval", "SetWeatherFC" };
+            AutoUpdate = true;
+            AutoUpdateMinutes = 1;
+        }
+
+        private int Scaled(int value)
+        {
+            return value * FormFactor.Width / 240;
+        }
+
+        /// <summary>
         /// Only two attempts are made. If both fail, the stored location is left empty, because the
         /// test clears it before the lookup.
         /// </summary>
         public void SetWeatherZip()
         {
             if (gettingweather)
-                Interaction.MsgBox("The Weather Widget is currently retrieving the weather at the moment, please wait and try again in a moment.", MsgBoxStyle.OKOnly, null);
+                Interaction.MsgBox("The Weather Widget is currently retrieving the weather at the moment, please wait and try again in a moment.", MsgBoxStyle.OkOnly, null);
             else
             {
                 if (!TestWeatherLoc(Interaction.InputBox("Enter U.S. Postal Code, or City, State/Country (Dallas, TX / Paris, FR)", "Weather Settings", "", -1, -1)))
@@ -250,7 +312,6 @@ namespace HomeScreen
         {
             try
             {
-                UpdateTimeNext = DateTime.Now;
                 // A negative interval pushes the next due time 99 minutes into the past. The
                 // weather check below also requires a positive interval, so a negative value turns
                 // automatic updates off.

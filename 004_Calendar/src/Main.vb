@@ -63,6 +63,7 @@ Partial Public Class Main
     Public Sub Init(ByVal ResourcePath As String, ByVal FFactor As System.Drawing.Rectangle)
         ' Reset variables first, these must be reset by the widget:
         oapp = New OutlookSession()
+        factory = CreateObject("Imaging.ImagingFactory")
         ResPath = ResourcePath
         If FFactor = QVGAScreen Then
             FormFactor = QVGAScreen
@@ -142,6 +143,33 @@ Partial Public Class Main
         PrevOrientation = -99 ' Ensure that the calendar is write by initialising to a different value from current setting e.g. use -99
     End Sub
     
+    ''' <summary>
+    ''' Lays the widget out for the current rotation: the width of the screen as it is turned, the title
+    ''' band with the arrows at its ends, a row for the weekday names, then the cells seven a row from
+    ''' Sunday in six rows; the 43rd cell starts a seventh row below the widget and is not seen.
+    ''' </summary>
+    Private Sub SetOrientation()
+        If SystemState.DisplayRotation = 0 Then
+            WidgetRect.Width = FormFactor.Width
+        Else
+            WidgetRect.Width = FormFactor.Height
+        End If
+        ' The background is drawn through IImage.Draw, so it is in RECT form.
+        menrect2 = New Rectangle(0, 0, WidgetRect.Width, WidgetRect.Height)
+        menTitle = New Rectangle(0, 0, WidgetRect.Width, WidgetRect.Height \ 8)
+        btnMonthPrev = New Rectangle(0, 0, menTitle.Height, menTitle.Height)
+        btnMonthNext = New Rectangle(menTitle.Width - menTitle.Height, 0, menTitle.Height, menTitle.Height)
+        Dim gridTop As Integer = menTitle.Bottom + menTitle.Height \ 2
+        Dim cellWidth As Integer = WidgetRect.Width \ 7
+        Dim cellHeight As Integer = (WidgetRect.Height - gridTop) \ 6
+        ReDim CalRects(42)
+        ReDim calDates(42)
+        For i As Integer = 0 To 42
+            CalRects(i) = New Rectangle((i Mod 7) * cellWidth, gridTop + (i \ 7) * cellHeight, cellWidth, cellHeight)
+        Next
+        PrevOrientation = SystemState.DisplayRotation
+    End Sub
+
     ''' <summary>
     ''' Draws background, title, weekday names and day grid in that order, so text lands on top of
     ''' the background. Any exception skips the rest of the frame without a message.

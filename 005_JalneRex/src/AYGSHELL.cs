@@ -69,7 +69,7 @@ namespace JalneRex
 		[DllImport("coredll.dll")]
 		public static extern IntPtr  SHGetFileInfo(string pszPath, Int32 dwFileAttributes, ref SHFILEINFO psfi,  uint cbFileInfo, uint uFlags);
 
-		[DllImport("coredll.dll")]
+		[DllImport("coredll.dll", CharSet=CharSet.Unicode)]
 		public static extern Int32 SHGetSpecialFolderPath(Int32 hwndOwner, string lpszPath, Int32 nFolder, Int32 fCreate);
 
         

@@ -161,7 +161,38 @@ namespace JalneRex
 		public IntPtr Reserved;
 	};
 
+	/// <summary>
+	/// The native imaging ImageInfo layout in full; GetImageInfo writes every field.
+	/// </summary>
+	public struct ImageInfo
+	{
+		public Guid RawDataFormat;
+		public PixelFormatID PixelFormat;
+		public uint Width;
+		public uint Height;
+		public uint TileWidth;
+		public uint TileHeight;
+		public double Xdpi;
+		public double Ydpi;
+		public uint Flags;
+	};
+
 	#region ComImport Interface
+	/// <summary>
+	/// The method order must match the native vtable; only the slots up to CreateImageFromFile
+	/// are declared.
+	/// </summary>
+	[ComImport]
+	[ComVisible(true)]
+	[Guid("327ABDA7-072B-11D3-9D7B-0000F81EF32E")]
+	[InterfaceType(ComInterfaceType.InterfaceIsIUnknown)]
+	public interface IImagingFactory
+	{
+		uint CreateImageFromStream();
+
+		uint CreateImageFromFile(string filename, out IImage image);
+	};
+
 	/// <summary>
 	/// The method order must match the native vtable exactly; inserting, removing or reordering a
 	/// method calls the wrong slot.
