@@ -9,7 +9,7 @@ Public Class folderChoose
 
             Dim sfold As String
             ' Subfolders of the chosen root folder fill the list box.
-            For Each sfold In Directory.GetDirectories("\")
+            For Each sfold In Directory.GetDirectories(Path.DirectorySeparatorChar)
                 ComboBox1.Items.Add(sfold)
             Next
             ' Selecting item 0 raises SelectedIndexChanged to fill the list; with no folders

@@ -3,6 +3,7 @@
 // System.Drawing and draws them onto the caller's hdc.
 using System;
 using System.Drawing;
+using System.Drawing.Drawing2D;
 using System.IO;
 using System.Runtime.InteropServices;
 using JalneRex;
@@ -47,7 +48,11 @@ namespace Imaging
 		public uint Draw(IntPtr hdc, ref Rectangle dstRect, IntPtr NULL)
 		{
 			using (Graphics g = Graphics.FromHdc(hdc))
+			{
+				g.InterpolationMode = InterpolationMode.NearestNeighbor;
+				g.PixelOffsetMode = PixelOffsetMode.Half;
 				g.DrawImage(bitmap, Rectangle.FromLTRB(dstRect.X, dstRect.Y, dstRect.Width, dstRect.Height));
+			}
 			return 0;
 		}
 
