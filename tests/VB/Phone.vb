@@ -1,5 +1,8 @@
 Imports System.Runtime.InteropServices
 
+' The tests share the display, the registry and the standard error: one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' What the tests need to watch the phone: the standard error that the stand-ins and the programs
 ''' they start write to, and the dialogs that a job opens.
