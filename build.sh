@@ -17,7 +17,7 @@ export MONO_REGISTRY_PATH="$(mktemp -d)"
 runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 python3 stubs/weather/weather.py 8087 2>/dev/null &
 weather=$!
-trap 'kill $weather; rm -rf "$MONO_REGISTRY_PATH"' EXIT
+trap 'kill $weather || true; rm -rf "$MONO_REGISTRY_PATH"' EXIT
 xvfb-run -a -s "-screen 0 240x320x24" mono "$runner" tests/VB/bin/CalleBex.Tests.dll -noshadow -notrait Screen=Landscape
 xvfb-run -a -s "-screen 0 320x240x24" mono "$runner" tests/VB/bin/CalleBex.Tests.dll -noshadow -trait Screen=Landscape
 http_proxy=http://127.0.0.1:8087/ xvfb-run -a -s "-screen 0 240x320x24" mono "$runner" tests/CSharp/bin/JalneRex.Tests.dll -noshadow
