@@ -5,4 +5,4 @@ cd "$(dirname "$0")"
 python3 stubs/weather/weather.py 8086 2>/dev/null &
 trap 'kill $!' EXIT
 export MONO_IOMAP=all PATH="$PWD/stubs/windows:$PATH" http_proxy=http://127.0.0.1:8086/
-xvfb-run -n 99 -s "-screen 0 ${1:-240x320}x24" mono out/CalleBex.exe
+xvfb-run -n 99 -s "-ac -screen 0 ${1:-240x320}x24" mono out/CalleBex.exe
