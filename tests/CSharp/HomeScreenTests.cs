@@ -101,6 +101,8 @@ namespace Tests
 		[Fact]
 		public void ShowsTheTimeAndTheDateWithNoLocation()
 		{
+			// A culture with a 24-hour clock, whose digits are the hour's own.
+			Thread.CurrentThread.CurrentCulture = System.Globalization.CultureInfo.InvariantCulture;
 			DateTime now = DateTime.Now;
 			Bitmap shown = Draw(NewWidget());
 			if (DateTime.Now.Minute != now.Minute)
