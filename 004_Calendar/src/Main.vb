@@ -292,9 +292,10 @@ Partial Public Class Main
                 PopMonth -= 1
             End If
         End If
-        ' Only cells 0 to 34 are tested. calDates still holds the grid from the last Update, so a
-        ' tap right after an arrow press maps to the previously drawn dates until the next redraw.
-        For i As Integer = 0 To 34
+        ' Cells 0 to 41, the six rows drawn, are tested. calDates still holds the grid from the last
+        ' Update, so a tap right after an arrow press maps to the previously drawn dates until the
+        ' next redraw.
+        For i As Integer = 0 To 41
             If pt.IntersectsWith(CalRects(i)) Then
                 ' Builds the date as yyyyMMdd with zero-padded month and day, so month 3 and day 7
                 ' become 03 and 07.
@@ -401,8 +402,12 @@ Partial Public Class Main
                             Case RecurrenceType.YearByNumber
 
                             Case RecurrenceType.Yearly
-                                AppointmentsOnDay = True
-                                Exit For
+                                ' Yearly: same month and day as the pattern start, inside the
+                                ' pattern range.
+                                If currday.Month = appCalendar.RecurrencePattern.PatternStartDate.Month And currday.Day = appCalendar.RecurrencePattern.PatternStartDate.Day And (currday.Date >= appCalendar.RecurrencePattern.PatternStartDate And currday.Date <= appCalendar.RecurrencePattern.PatternEndDate) Then
+                                    AppointmentsOnDay = True
+                                    Exit For
+                                End If
 
                         End Select
                     End If

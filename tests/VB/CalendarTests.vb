@@ -56,8 +56,9 @@ Public Class CalendarTests
             monthStart.AddMonths(-2).ToString("yyyy-MM-dd"),
             monthStart.ToString("yyyy-MM-dd") & " Weekly " & monthStart.ToString("yyyy-MM-dd") & " " & monthStart.AddDays(20).ToString("yyyy-MM-dd"),
             monthStart.AddMonths(-1).AddDays(19).ToString("yyyy-MM-dd") & " Monthly " & monthStart.AddMonths(-1).AddDays(19).ToString("yyyy-MM-dd") & " " & monthStart.AddYears(1).ToString("yyyy-MM-dd"),
-            monthStart.AddDays(23).ToString("yyyy-MM-dd") & " Daily " & monthStart.AddDays(23).ToString("yyyy-MM-dd") & " " & monthStart.AddDays(24).ToString("yyyy-MM-dd")})
-        Assert.Equal({1, 3, 8, 15, 20, 24, 25}, DaysWith(NewCalendar(), Color.Red))
+            monthStart.AddDays(23).ToString("yyyy-MM-dd") & " Daily " & monthStart.AddDays(23).ToString("yyyy-MM-dd") & " " & monthStart.AddDays(24).ToString("yyyy-MM-dd"),
+            monthStart.AddYears(-3).AddDays(11).ToString("yyyy-MM-dd") & " Yearly " & monthStart.AddYears(-3).AddDays(11).ToString("yyyy-MM-dd") & " " & monthStart.AddYears(1).ToString("yyyy-MM-dd")})
+        Assert.Equal({1, 3, 8, 12, 15, 20, 24, 25}, DaysWith(NewCalendar(), Color.Red))
     End Sub
 
     <Fact>
@@ -71,14 +72,19 @@ Public Class CalendarTests
         Assert.Equal({12, 2026}, {widget.PopMonth, widget.PopYear})
     End Sub
 
+    ''' <summary>
+    ''' A day in the first rows, and one in the sixth, which a month starting late in the week needs.
+    ''' </summary>
     <Fact>
     Public Sub ATapOnADayOpensThePhonesCalendarThere()
         Dim widget As Calendar.Main = NewCalendar()
         Draw(widget)
-        Dim cell As Rectangle = Field(widget, "CalRects")(10)
-        Dim day As DateTime = Field(widget, "calDates")(10)
-        Dim printed As String = StandardError(Sub() widget.MouseUp(cell.X + cell.Width \ 2, cell.Y + cell.Height \ 2), "Calendar.exe")
-        Assert.Contains("Calendar.exe -vd -d" & day.ToString("yyyyMMdd"), printed)
+        For Each i As Integer In {10, 36}
+            Dim cell As Rectangle = Field(widget, "CalRects")(i)
+            Dim day As DateTime = Field(widget, "calDates")(i)
+            Dim printed As String = StandardError(Sub() widget.MouseUp(cell.X + cell.Width \ 2, cell.Y + cell.Height \ 2), day.ToString("yyyyMMdd"))
+            Assert.Contains("Calendar.exe -vd -d" & day.ToString("yyyyMMdd"), printed)
+        Next
     End Sub
 
     ''' <summary>
