@@ -230,17 +230,17 @@ Public Module Main
         Return ""
     End Function
     ''' <summary>
-    ''' Device 1 is switched on and then off after about 60 ms. The calling thread sleeps for that
-    ''' time, so calling this on the UI thread stalls the UI briefly.
+    ''' LED 1 is switched on and then off after about 60 ms, through the settings id 2. The calling
+    ''' thread sleeps for that time, so calling this on the UI thread stalls the UI briefly.
     ''' </summary>
     Public Sub VibrateDevice()
         VibrateInfo.LedNum = 1
         VibrateInfo.OffOnBlink = 1
-        NLedSetDevice(1, VibrateInfo)
+        NLedSetDevice(2, VibrateInfo)
         Threading.Thread.Sleep(60)
         VibrateInfo.LedNum = 1
         VibrateInfo.OffOnBlink = 0
-        NLedSetDevice(1, VibrateInfo)
+        NLedSetDevice(2, VibrateInfo)
     End Sub
     Public Function GetCoverageType() As LINESYSTEMTYPE
         Dim sytype As LINESYSTEMTYPE

@@ -122,7 +122,10 @@ namespace JalneRex
 				(uint)Marshal.SizeOf(shinfo), (uint)flags);
 
 
-			return System.Drawing.Icon.FromHandle(shinfo.hIcon);
+			// The clone owns its own copy, so the shell's handle can be destroyed.
+			System.Drawing.Icon image = (System.Drawing.Icon)System.Drawing.Icon.FromHandle(shinfo.hIcon).Clone();
+			DestroyIcon(shinfo.hIcon);
+			return image;
 
 		}
 
@@ -132,14 +135,21 @@ namespace JalneRex
 			SHFILEINFO shinfo = new SHFILEINFO();
 			SHGetFileInfoConstants flags = SHGetFileInfoConstants.SHGFI_ICON ;
 			flags = SHGetFileInfoConstants.SHGFI_ICON ;
+			if (iconSize == IconSize.Small)
+				flags = flags | SHGetFileInfoConstants.SHGFI_SMALLICON;
+			else
+				if (iconSize == IconSize.System)
+					flags = flags | SHGetFileInfoConstants.SHGFI_SHELLICONSIZE;
 			IntPtr icon;
 
-			// SHGFI_ICON alone requests the large icon.
+			// SHGFI_ICON alone, for IconSize.Large, requests the large icon.
 			icon = SHGetFileInfo(file, 0, ref shinfo,
 				(uint)Marshal.SizeOf(shinfo), (uint)flags);
 
 
-			return System.Drawing.Icon.FromHandle(shinfo.hIcon);
+			System.Drawing.Icon image = (System.Drawing.Icon)System.Drawing.Icon.FromHandle(shinfo.hIcon).Clone();
+			DestroyIcon(shinfo.hIcon);
+			return image;
 
 		}
 

@@ -113,8 +113,11 @@ namespace JalneRex
 			icon = SHGetFileInfo(fileName, 0, ref shinfo, (uint)Marshal.SizeOf(shinfo),
 				SHGFI_ICON | SHGFI_SMALLICON);
 
-			// The icon handle comes from the filled struct, not from the return value.
-			return Icon.FromHandle(shinfo.hIcon);
+			// The icon handle comes from the filled struct, not from the return value. The clone
+			// owns its own copy, so the shell's handle can be destroyed.
+			Icon image = (Icon)Icon.FromHandle(shinfo.hIcon).Clone();
+			AYGSHELL.DestroyIcon(shinfo.hIcon);
+			return image;
 		}
 
 
@@ -127,7 +130,9 @@ namespace JalneRex
 			icon = SHGetFileInfo(fileName, 0, ref shinfo, (uint)Marshal.SizeOf(shinfo),
 				SHGFI_ICON);
 
-			return Icon.FromHandle(shinfo.hIcon);
+			Icon image = (Icon)Icon.FromHandle(shinfo.hIcon).Clone();
+			AYGSHELL.DestroyIcon(shinfo.hIcon);
+			return image;
 
 		}
 

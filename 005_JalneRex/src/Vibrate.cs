@@ -10,6 +10,7 @@ namespace JalneRex
 		private static bool vibrating = false;
 
 		#region External Structures and Methods
+		private const int NLED_SETTINGS_INFO_ID = 2;
 		private struct NLED_SETTINGS_INFO 
 		{
 			public Int32 LedNum;		
@@ -40,7 +41,7 @@ namespace JalneRex
 			Info.LedNum=1;
 			Info.OffOnBlink=1;
 
-			NLedSetDevice(1, ref Info);
+			NLedSetDevice(NLED_SETTINGS_INFO_ID, ref Info);
 
 			// Blocks the calling thread for the whole duration.
 			while(DateTime.Now.Ticks <= endTime)
@@ -49,7 +50,7 @@ namespace JalneRex
 			Info.LedNum=1;
 			Info.OffOnBlink=0;
 
-			NLedSetDevice(1, ref Info);
+			NLedSetDevice(NLED_SETTINGS_INFO_ID, ref Info);
 			vibrating = false;
 		}	
 	}

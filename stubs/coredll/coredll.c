@@ -17,6 +17,7 @@ typedef uint16_t WCHAR;
 int GdipCreateBitmapFromFile(const WCHAR *filename, void **bitmap);
 int GdipCreateBitmapFromScan0(int width, int height, int stride, int format, void *scan0, void **bitmap);
 int GdipCreateHICONFromBitmap(void *bitmap, void **hicon);
+int GdipGetImageThumbnail(void *image, unsigned int width, unsigned int height, void **thumb, void *callback, void *data);
 int GdipDisposeImage(void *image);
 int GdiplusStartup(uintptr_t *token, const void *input, void *output);
 
@@ -176,11 +177,14 @@ int GetForegroundWindow(void)
 	return 0;
 }
 
-/* The vibration motor. */
+/* The vibration motor. Only the settings (NLED_SETTINGS_INFO_ID, 2) can be set; the other ids are
+ * the count and supports queries, so setting them fails. */
 typedef struct { int LedNum, OffOnBlink, TotalCycleTime, OnTime, OffTime, MetaCycleOn, MetaCycleOff; } NLED_SETTINGS_INFO;
 
 int NLedSetDevice(int deviceId, NLED_SETTINGS_INFO *info)
 {
+	if (deviceId != 2)
+		return 0;
 	fprintf(stderr, "NLedSetDevice: LED %d %s\n", info->LedNum, info->OffOnBlink ? "on" : "off");
 	return 1;
 }
@@ -194,11 +198,11 @@ int ExitWindowsEx(int flags, int reserved)
 int64_t lineOpen(void) { return 0; }
 int lineClose(void) { return 0; }
 
-/* Icons. */
-static void *icon_of(const char *file)
+/* Icons: the file's own picture, at its own size or, with size, that many pixels square. */
+static void *icon_of(const char *file, int size)
 {
 	WCHAR path[4096];
-	void *bitmap = NULL, *icon = NULL;
+	void *bitmap = NULL, *thumb = NULL, *icon = NULL;
 	size_t i;
 	for (i = 0; file[i] && i < 4095; i++)
 		path[i] = (unsigned char)file[i];
@@ -206,6 +210,10 @@ static void *icon_of(const char *file)
 	gdiplus();
 	if (GdipCreateBitmapFromFile(path, &bitmap) != 0)
 		return NULL;
+	if (size && GdipGetImageThumbnail(bitmap, size, size, &thumb, NULL, NULL) == 0) {
+		GdipDisposeImage(bitmap);
+		bitmap = thumb;
+	}
 	GdipCreateHICONFromBitmap(bitmap, &icon);
 	GdipDisposeImage(bitmap);
 	return icon;
@@ -220,13 +228,13 @@ int DestroyIcon(void *icon)
 
 int ExtractIconEx(const char *file, int index, void **large, void **small, unsigned int count)
 {
-	void *icon = icon_of(file);
+	void *icon = icon_of(file, 0);
 	if (!icon)
 		return 0;
 	if (large)
 		large[0] = icon;
 	if (small)
-		small[0] = icon_of(file);
+		small[0] = icon_of(file, 0);
 	return 1;
 }
 
@@ -257,20 +265,22 @@ int FreeLibrary(void *module)
 
 void *LoadImage(void *module, const char *name, int type, int cx, int cy, int flags)
 {
-	return icon_of(module ? (const char *)module : name);
+	return icon_of(module ? (const char *)module : name, 0);
 }
 
 typedef struct { void *hIcon; } SHFILEINFO;
 
+/* SHGFI_SMALLICON (1) asks for a 16-pixel icon; else a file that is no picture gets a blank 32-pixel one. */
 intptr_t SHGetFileInfo(const char *file, unsigned int attributes, SHFILEINFO *info, unsigned int size, unsigned int flags)
 {
 	struct stat st;
 	void *bitmap = NULL;
+	int side = flags & 1 ? 16 : 0;
 	info->hIcon = NULL;
 	if (stat(file, &st) != 0)
 		return 0;
-	info->hIcon = icon_of(file);
-	if (!info->hIcon && GdipCreateBitmapFromScan0(32, 32, 0, 0x0026200A, NULL, &bitmap) == 0) {
+	info->hIcon = icon_of(file, side);
+	if (!info->hIcon && GdipCreateBitmapFromScan0(side ? side : 32, side ? side : 32, 0, 0x0026200A, NULL, &bitmap) == 0) {
 		GdipCreateHICONFromBitmap(bitmap, &info->hIcon);
 		GdipDisposeImage(bitmap);
 	}

@@ -186,6 +186,15 @@ namespace Tests
 			widget.MouseUp(196, 36);
 			Assert.Equal("75º", Field(widget, "TrayTemperatureTxt"));
 
+			Assert.Contains("clock.exe", StandardError(() => widget.MouseUp(23, 33), "clock.exe"));
+		}
+
+		/// <summary>
+		/// Runs action with file descriptor 2 going to a file, waits up to five seconds for expected
+		/// to appear there, and returns what was written.
+		/// </summary>
+		internal static string StandardError(Action action, string expected)
+		{
 			string file = Path.GetTempFileName();
 			int saved = dup(2);
 			int fd = open(file, 0x401, 0); // O_WRONLY | O_APPEND
@@ -193,8 +202,8 @@ namespace Tests
 			close(fd);
 			try
 			{
-				widget.MouseUp(23, 33);
-				for (int i = 0; i < 100 && !File.ReadAllText(file).Contains("clock.exe"); i++)
+				action();
+				for (int i = 0; i < 100 && !File.ReadAllText(file).Contains(expected); i++)
 					Thread.Sleep(50);
 			}
 			finally
@@ -202,7 +211,7 @@ namespace Tests
 				dup2(saved, 2);
 				close(saved);
 			}
-			Assert.Contains("clock.exe", File.ReadAllText(file));
+			return File.ReadAllText(file);
 		}
 	}
 }

@@ -70,8 +70,25 @@ namespace Tests
 			Assert.InRange(second.ElapsedMilliseconds, 0, 200);
 			first.Join();
 			second.Restart();
-			Vibrate.VibratePhone(300);
+			string printed = HomeScreenTests.StandardError(() => Vibrate.VibratePhone(300), "LED 1 off");
 			Assert.InRange(second.ElapsedMilliseconds, 300, 2000);
+			Assert.Matches("LED 1 on\\s+NLedSetDevice: LED 1 off", printed);
+		}
+
+		[Fact]
+		public void GetIconImageGivesTheFilesIconAtTheSizeAsked()
+		{
+			string picture = Path.GetTempFileName() + ".png";
+			using (Bitmap bmp = new Bitmap(48, 48))
+			{
+				using (Graphics g = Graphics.FromImage(bmp))
+					g.Clear(Color.Red);
+				bmp.Save(picture, System.Drawing.Imaging.ImageFormat.Png);
+			}
+			Icon large = AYGSHELL.GetIconImage(picture, AYGSHELL.IconSize.Large);
+			Assert.Equal(new Size(48, 48), large.Size);
+			Assert.Equal(Color.Red.ToArgb(), large.ToBitmap().GetPixel(24, 24).ToArgb());
+			Assert.Equal(new Size(16, 16), AYGSHELL.GetIconImage(picture, AYGSHELL.IconSize.Small).Size);
 		}
 
 		[Fact]
