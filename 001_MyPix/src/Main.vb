@@ -84,6 +84,7 @@ Public Class Main
         Try
             Dim rk As RegistryKey = Registry.LocalMachine.OpenSubKey("Software\CalleBex\Widgets\MyPix")
             If rk.GetValue("PicIndex") < Pictures.Length Then PicIndex = rk.GetValue("PicIndex")
+            rk.Close()
             rk = Nothing
         Catch ex As Exception
 
@@ -120,6 +121,7 @@ Public Class Main
                 ' With no saved key OpenSubKey returns Nothing, so GetValue throws and the My
                 ' Pictures folder is used instead.
                 MyPictures = rk.GetValue("MyPictures")
+                rk.Close()
                 rk = Nothing
             Catch ex As Exception
                 MyPictures = AYGSHELL.GetSpecialFolder(AYGSHELL.CSIDL_MY_PICTURES)
@@ -138,9 +140,8 @@ Public Class Main
                 Dim sSubFold As String
                 Dim sSubFile As String
                 For Each sFile In Directory.GetFiles(MyPictures)
-                    ' The extension test matches the text anywhere after the first character of
-                    ' the path, case-insensitively.
-                    If sFile.ToLower.IndexOf(".bmp") > 0 Or sFile.ToLower.IndexOf(".jpg") > 0 Or sFile.ToLower.IndexOf(".png") > 0 Then
+                    ' The extension test matches the end of the path, case-insensitively.
+                    If sFile.ToLower.EndsWith(".bmp") Or sFile.ToLower.EndsWith(".jpg") Or sFile.ToLower.EndsWith(".png") Then
                         ' During the scan PicIndex is the count of matches found; each match grows
                         ' the array by one.
                         ReDim Preserve Pictures(PicIndex)
@@ -150,7 +151,7 @@ Public Class Main
                 Next
                 For Each sfold In Directory.GetDirectories(MyPictures)
                     For Each sSubFile In Directory.GetFiles(sfold)
-                        If sSubFile.ToLower.IndexOf(".bmp") > 0 Or sSubFile.ToLower.IndexOf(".jpg") > 0 Or sSubFile.ToLower.IndexOf(".png") > 0 Then
+                        If sSubFile.ToLower.EndsWith(".bmp") Or sSubFile.ToLower.EndsWith(".jpg") Or sSubFile.ToLower.EndsWith(".png") Then
                             ReDim Preserve Pictures(PicIndex)
                             Pictures(PicIndex) = sSubFile
                             PicIndex += 1
@@ -158,7 +159,7 @@ Public Class Main
                     Next
                     For Each sSubFold In Directory.GetDirectories(sfold)
                         For Each sSubFile In Directory.GetFiles(sSubFold)
-                            If sSubFile.ToLower.IndexOf(".bmp") > 0 Or sSubFile.ToLower.IndexOf(".jpg") > 0 Or sSubFile.ToLower.IndexOf(".png") > 0 Then
+                            If sSubFile.ToLower.EndsWith(".bmp") Or sSubFile.ToLower.EndsWith(".jpg") Or sSubFile.ToLower.EndsWith(".png") Then
                                 ReDim Preserve Pictures(PicIndex)
                                 Pictures(PicIndex) = sSubFile
                                 PicIndex += 1
@@ -261,6 +262,7 @@ Public Class Main
                 rk = Registry.LocalMachine.CreateSubKey("Software\CalleBex\Widgets\MyPix")
                 ' The position is written on every redraw, not only when it changes.
                 rk.SetValue("PicIndex", PicIndex)
+                rk.Close()
                 rk = Nothing
             Catch ex As Exception
 

@@ -40,6 +40,7 @@ Public Class folderChoose
         Try
             Dim rk = Microsoft.Win32.Registry.LocalMachine.CreateSubKey("Software\CalleBex\Widgets\MyPix")
             rk.SetValue("MyPictures", ComboBox1.SelectedItem & ListBox1.SelectedItem)
+            rk.Close()
             rk = Nothing
         Catch ex As Exception
 
