@@ -486,8 +486,12 @@ Public Module Main
             ' Any failure returns Nothing instead of throwing: network errors, a non-success HTTP
             ' status (GetResponse throws on these) or data that cannot be decoded as an image.
             ' Callers must check the result for Nothing.
-            Dim myBitmap As Bitmap = New Bitmap(oStream)
-            oResponse.Close()
+            Dim myBitmap As Bitmap
+            Try
+                myBitmap = New Bitmap(oStream)
+            Finally
+                oResponse.Close()
+            End Try
             Return myBitmap
         Catch ex As Exception
             Return Nothing
@@ -507,7 +511,7 @@ Public Module Main
         ' A path with a space that does not start with "\" is treated as a command line, and only
         ' the part before the first space is kept. For example, "calc.exe -x" becomes "calc.exe".
         ' Rooted paths are left whole because folder names in them may contain spaces.
-        If FileName.IndexOf(" ") > -1 And Not FileName.Substring(0, 1) = "\" Then
+        If FileName.IndexOf(" ") > -1 AndAlso Not FileName.Substring(0, 1) = "\" Then
             FileName = FileName.Split(CType(" ", Char))(0).Trim
         End If
         ' Everything from the first "?" onward is dropped, so "app.exe?arg" is looked up as
@@ -531,6 +535,7 @@ Public Module Main
                 Try
                     hLib = Main.LoadLibrary(FileName)
                     icooutl(0) = JalneRex.ShellIcon.LoadImage(hLib, IconIndex, JalneRex.ShellIcon.ImageType.Icon, IconSize, IconSize, 0)
+                    JalneRex.ShellIcon.FreeLibrary(hLib)
                     If icooutl(0) = IntPtr.Zero Then
                         iconsc = JalneRex.ShellIcon.GetLargeIcon(FileName)
                     Else
@@ -569,9 +574,12 @@ Public Module Main
                     iGr = Nothing
                     iconsc.Dispose()
                     iconsc = Nothing
+                    bmp.Dispose()
+                    iIA.Dispose()
                     bmp = Nothing
                     ' The caller receives a copy of newBitmap.
                     readicon = CType(newBitmap.Clone, Bitmap)
+                    newBitmap.Dispose()
                 Catch ex As Exception
                     DestroyIcon(icooutl(0))
                     DestroyIcon(icooutms(0))
@@ -601,8 +609,11 @@ Public Module Main
                 iGr = Nothing
                 iconsc.Dispose()
                 iconsc = Nothing
+                bmp.Dispose()
+                iIA.Dispose()
                 bmp = Nothing
                 readicon = CType(newBitmap.Clone, Bitmap)
+                newBitmap.Dispose()
             Else
                 readicon = Nothing
             End If
