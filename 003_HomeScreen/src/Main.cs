@@ -155,6 +155,7 @@ namespace HomeScreen
         public bool TestWeatherLoc(string Loc)
         {
             bool result;
+            WebResponse response = null;
             try
             {
                 // This flag stops a second fetch from starting while one is already running. It
@@ -165,13 +166,13 @@ namespace HomeScreen
                 }
                 this.gettingweather = true;
                 this.WeatherZip = "";
-                // The location is inserted into the query URL as typed. The place id is read as
+                // The location is inserted into the query URL escaped. The place id is read as
                 // the first text under the first child of the root element.
-                HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create("http://where.yahooapis.com/v1/places.q('" + Loc + "')?appid=YOUR_YAHOO_APP_ID");
+                HttpWebRequest httpWebRequest = (HttpWebRequest)WebRequest.Create("http://where.yahooapis.com/v1/places.q('" + Uri.EscapeDataString(Loc) + "')?appid=YOUR_YAHOO_APP_ID");
                 httpWebRequest.Method = "GET";
                 httpWebRequest.ContentLength = 0L;
                 httpWebRequest.KeepAlive = false;
-                WebResponse response = httpWebRequest.GetResponse();
+                response = httpWebRequest.GetResponse();
                 StreamReader streamReader = new StreamReader(response.GetResponseStream());
                 this.ywDoc = new XmlDocument();
                 this.ywDoc.LoadXml(streamReader.ReadToEnd());
@@ -255,6 +256,8 @@ namespace HomeScreen
             {
                 ProjectData.SetProjectError(ex3);
                 Exception ex4 = ex3;
+                if (response != null)
+                    response.Close();
                 this.gettingweather = false;
                 ProjectData.ClearProjectError();
                 return false;
@@ -327,6 +330,7 @@ namespace HomeScreen
                     registryKey.SetValue("WeatherInterval", this.WeatherInterval);
                     registryKey.SetValue("WeatherZip", this.WeatherZip);
                     registryKey.SetValue("TempUnit", this.TempUnit);
+                    registryKey.Close();
                     registryKey = null;
                 }
                 catch (Exception ex)
@@ -560,6 +564,7 @@ namespace HomeScreen
         /// </summary>
         public void GetWeatherInfo()
         {
+            WebResponse response = null;
             try
             {
                 if (this.gettingweather)
@@ -571,7 +576,7 @@ namespace HomeScreen
                 httpWebRequest.Method = "GET";
                 httpWebRequest.ContentLength = 0L;
                 httpWebRequest.KeepAlive = false;
-                WebResponse response = httpWebRequest.GetResponse();
+                response = httpWebRequest.GetResponse();
                 StreamReader streamReader = new StreamReader(response.GetResponseStream());
                 this.ywDoc = new XmlDocument();
                 this.ywDoc.LoadXml(streamReader.ReadToEnd());
@@ -616,6 +621,8 @@ namespace HomeScreen
             {
                 ProjectData.SetProjectError(ex);
                 Exception ex2 = ex;
+                if (response != null)
+                    response.Close();
                 this.gettingweather = false;
                 ProjectData.ClearProjectError();
             }
