@@ -9,10 +9,7 @@ Public Class CalendarTests
     End Sub
 
     Private Function NewCalendar() As Calendar.Main
-        Dim widget As New Calendar.Main
-        widget.QVGAScreen = New Rectangle(0, 0, 240, 320)
-        widget.Init(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Widgets", "Calendar") & "/", widget.QVGAScreen)
-        Return widget
+        Return Started(New Calendar.Main, "Calendar")
     End Function
 
     Private Function Field(ByVal widget As Calendar.Main, ByVal name As String) As Object

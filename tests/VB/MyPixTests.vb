@@ -11,10 +11,7 @@ Public Class MyPixTests
     End Sub
 
     Private Function NewWidget() As MyPix.Main
-        Dim widget As New MyPix.Main
-        widget.QVGAScreen = New Rectangle(0, 0, 240, 320)
-        widget.Init(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Widgets", "MyPix") & "/", widget.QVGAScreen)
-        Return widget
+        Return Started(New MyPix.Main, "MyPix")
     End Function
 
     ''' <summary>

@@ -80,6 +80,15 @@ Public Module Phone
     End Sub
 
     ''' <summary>
+    ''' Starts widget on a 240x320 screen with the resources that the build put in Widgets/name.
+    ''' </summary>
+    Public Function Started(ByVal widget As Object, ByVal name As String) As Object
+        widget.QVGAScreen = New Rectangle(0, 0, 240, 320)
+        widget.Init(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Widgets", name) & "/", widget.QVGAScreen)
+        Return widget
+    End Function
+
+    ''' <summary>
     ''' Draws widget through the home screen's own PaintWidget and returns what it shows.
     ''' </summary>
     Public Function Draw(ByVal widget As Object) As Bitmap
