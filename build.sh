@@ -7,8 +7,8 @@ gcc -shared -fPIC -O2 -Wall -o out/libcoredll.so stubs/coredll/coredll.c -lX11 -
 # The names that Mono looks the phone's "coredll.dll", "Coredll" and "aygshell.dll" up by.
 ln -sf libcoredll.so out/libCoredll.so
 ln -sf libcoredll.so out/libaygshell.so
-for project in 002_CalleBex/src/CalleBex.vbproj 001_MyPix/src/MyPix.vbproj 003_HomeScreen/src/HomeScreen.csproj \
-    004_Calendar/src/Calendar.vbproj 005_JalneRex/example/Example.csproj tests/VB/Tests.vbproj tests/CSharp/Tests.csproj; do
+for project in CalleBex/src/CalleBex.vbproj MyPix/src/MyPix.vbproj HomeScreen/src/HomeScreen.csproj \
+    Calendar/src/Calendar.vbproj JalneRex/example/Example.csproj tests/VB/Tests.vbproj tests/CSharp/Tests.csproj; do
   dotnet build -nologo -v q "$project"
 done
 
