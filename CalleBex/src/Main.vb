@@ -262,7 +262,7 @@ Public Module Main
         Else
             WindowsStartMenuFolder = "\" & ch(0) & "\" & ch(1) & "\"
         End If
-        ProgramFilesFolder = JalneRex.AYGSHELL.GetSpecialFolder(VK_UP)
+        ProgramFilesFolder = JalneRex.AYGSHELL.GetSpecialFolder(JalneRex.AYGSHELL.CSIDL_PROGRAM_FILES)
     End Sub
     Public Sub intial()
         CheckLanguage()
@@ -476,12 +476,11 @@ Public Module Main
     End Sub
     Public Function DownloadImage(ByVal sURL As String) As Bitmap
         Try
-            Dim sourceURL As String = sURL
-            Dim deBarcodeReader As HttpWebRequest = HttpWebRequest.Create(sourceURL)
+            Dim request As HttpWebRequest = HttpWebRequest.Create(sURL)
             ' The request is sent with the current user's default network credentials.
-            deBarcodeReader.Credentials = CredentialCache.DefaultCredentials
+            request.Credentials = CredentialCache.DefaultCredentials
             Dim oStream As Stream
-            Dim oResponse As HttpWebResponse = deBarcodeReader.GetResponse()
+            Dim oResponse As HttpWebResponse = request.GetResponse()
             oStream = oResponse.GetResponseStream
             ' Any failure returns Nothing instead of throwing: network errors, a non-success HTTP
             ' status (GetResponse throws on these) or data that cannot be decoded as an image.
