@@ -28,8 +28,8 @@ Public Class Main
     Dim PicBox As Rectangle
 
     Dim menRect As Rectangle
-    Dim btnMonthPrev As Rectangle
-    Dim btnMonthNext As Rectangle
+    Dim btnPicPrev As Rectangle
+    Dim btnPicNext As Rectangle
 
     Private calendarbg As JalneRex.IImage
 
@@ -68,8 +68,8 @@ Public Class Main
         PicBox = New Rectangle(WidgetRect.Width \ 8, WidgetRect.Height \ 12, WidgetRect.Width * 3 \ 4, WidgetRect.Height * 5 \ 6)
         ' The background is drawn through IImage.Draw, so it is in RECT form.
         menRect = New Rectangle(0, 0, WidgetRect.Width, WidgetRect.Height)
-        btnMonthPrev = New Rectangle(0, PicBox.Y, PicBox.X, PicBox.Height)
-        btnMonthNext = New Rectangle(PicBox.Right, PicBox.Y, WidgetRect.Width - PicBox.Right, PicBox.Height)
+        btnPicPrev = New Rectangle(0, PicBox.Y, PicBox.X, PicBox.Height)
+        btnPicNext = New Rectangle(PicBox.Right, PicBox.Y, WidgetRect.Width - PicBox.Right, PicBox.Height)
         Try
             factory = CreateObject("Imaging.ImagingFactory")
             factory.CreateImageFromFile(ResourcePath & "calendarbg.png", calendarbg)
@@ -290,13 +290,13 @@ Public Class Main
         MousePos = New Rectangle(x, y, 1, 1)
 
         ' Buttons are tested before PicBox, so a tap where they overlap steps instead of opening.
-        If MousePos.IntersectsWith(btnMonthNext) = True Then
+        If MousePos.IntersectsWith(btnPicNext) = True Then
             PicIndex += 1
             ' Stepping past the last picture wraps to the first.
             If PicIndex >= Pictures.Length Then
                 PicIndex = 0
             End If
-        ElseIf MousePos.IntersectsWith(btnMonthPrev) = True Then
+        ElseIf MousePos.IntersectsWith(btnPicPrev) = True Then
             PicIndex -= 1
             If PicIndex <= -1 Then
                 ' Stepping before the first picture wraps to the last.
