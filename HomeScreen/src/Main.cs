@@ -248,14 +248,12 @@ namespace HomeScreen
                 catch (Exception ex)
                 {
                     ProjectData.SetProjectError(ex);
-                    Exception ex2 = ex;
                     ProjectData.ClearProjectError();
                 }
             }
-            catch (Exception ex3)
+            catch (Exception ex)
             {
-                ProjectData.SetProjectError(ex3);
-                Exception ex4 = ex3;
+                ProjectData.SetProjectError(ex);
                 if (response != null)
                     response.Close();
                 this.gettingweather = false;
@@ -336,7 +334,6 @@ namespace HomeScreen
                 catch (Exception ex)
                 {
                     ProjectData.SetProjectError(ex);
-                    Exception ex2 = ex;
                     ProjectData.ClearProjectError();
                 }
                 this.offsetleft = 0;
@@ -477,10 +474,9 @@ namespace HomeScreen
                         {
                             this.GetWeatherInfo();
                         }
-                        catch (Exception ex3)
+                        catch (Exception ex)
                         {
-                            ProjectData.SetProjectError(ex3);
-                            Exception ex4 = ex3;
+                            ProjectData.SetProjectError(ex);
                             ProjectData.ClearProjectError();
                         }
                         if (this.WeatherInterval < 0)
@@ -490,14 +486,13 @@ namespace HomeScreen
                         else
                         {
                             this.UpdateTimeNext = DateAndTime.Now;
-                            this.UpdateTimeNext = DateAndTime.Now.AddMinutes((double)this.WeatherInterval);
+                            this.UpdateTimeNext = DateAndTime.Now.AddMinutes(this.WeatherInterval);
                         }
                     }
                 }
-                catch (Exception ex5)
+                catch (Exception ex)
                 {
-                    ProjectData.SetProjectError(ex5);
-                    Exception ex6 = ex5;
+                    ProjectData.SetProjectError(ex);
                     ProjectData.ClearProjectError();
                 }
                 try
@@ -510,21 +505,20 @@ namespace HomeScreen
 					DateAndTime.Now.ToString("dddd"),
 					"\r\n",
 					DateAndTime.Now.ToString("MMM dd")
-					}), new Font(System.Drawing.FontFamily.GenericSansSerif, (float)this.Font1Size, FontStyle.Bold), new SolidBrush(System.Drawing.Color.White), (float)this.DateStringX, (float)this.DateStringY);
-                    Gfx.DrawString(this.TrayTemperatureTxt, new Font(System.Drawing.FontFamily.GenericSansSerif, (float)this.Font2Size, FontStyle.Bold), new SolidBrush(System.Drawing.Color.White), (float)this.TempX, (float)this.TempY);
-                    Gfx.DrawString(this.TrayHiLoTxt, new Font(System.Drawing.FontFamily.GenericSansSerif, (float)this.Font1Size, FontStyle.Regular), new SolidBrush(System.Drawing.Color.White), (float)this.HiLoX, (float)this.HiLoY);
+					}), new Font(System.Drawing.FontFamily.GenericSansSerif, this.Font1Size, FontStyle.Bold), new SolidBrush(System.Drawing.Color.White), this.DateStringX, this.DateStringY);
+                    Gfx.DrawString(this.TrayTemperatureTxt, new Font(System.Drawing.FontFamily.GenericSansSerif, this.Font2Size, FontStyle.Bold), new SolidBrush(System.Drawing.Color.White), this.TempX, this.TempY);
+                    Gfx.DrawString(this.TrayHiLoTxt, new Font(System.Drawing.FontFamily.GenericSansSerif, this.Font1Size, FontStyle.Regular), new SolidBrush(System.Drawing.Color.White), this.HiLoX, this.HiLoY);
                     this.WImg.Draw(hdc, ref this.SysIcnsRect[5], IntPtr.Zero);
                 }
-                catch (Exception ex7)
+                catch (Exception ex)
                 {
-                    ProjectData.SetProjectError(ex7);
-                    Exception ex8 = ex7;
+                    ProjectData.SetProjectError(ex);
                     ProjectData.ClearProjectError();
                 }
             }
-            catch (Exception ex9)
+            catch (Exception ex)
             {
-                ProjectData.SetProjectError(ex9);
+                ProjectData.SetProjectError(ex);
                 ProjectData.ClearProjectError();
             }
             // A full collection runs after each redraw to release the fonts, brushes and responses
@@ -620,7 +614,6 @@ namespace HomeScreen
             catch (Exception ex)
             {
                 ProjectData.SetProjectError(ex);
-                Exception ex2 = ex;
                 if (response != null)
                     response.Close();
                 this.gettingweather = false;
@@ -633,10 +626,9 @@ namespace HomeScreen
                 else if (FormFactor == VGAScreen | FormFactor == WVGAScreen)
                     factory.CreateImageFromFile(this.ResPath + "weather\\" + this.wImgUrl + ".png_", out WImg);
             }
-            catch (Exception ex3)
+            catch (Exception ex)
             {
-                ProjectData.SetProjectError(ex3);
-                Exception ex4 = ex3;
+                ProjectData.SetProjectError(ex);
                 ProjectData.ClearProjectError();
             }
         }
