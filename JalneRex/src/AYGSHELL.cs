@@ -107,7 +107,6 @@ namespace JalneRex
 
 			SHFILEINFO shinfo = new SHFILEINFO();
 			SHGetFileInfoConstants flags = SHGetFileInfoConstants.SHGFI_ICON ;
-			IntPtr icon;
 			// Any other IconSize value leaves only SHGFI_ICON set.
 			if (iconSize == IconSize.Small)
 				flags = flags | SHGetFileInfoConstants.SHGFI_SMALLICON;
@@ -118,7 +117,7 @@ namespace JalneRex
 					if (iconSize == IconSize.System)
 						flags = flags | SHGetFileInfoConstants.SHGFI_SHELLICONSIZE;
 
-			icon = SHGetFileInfo(folder, FILE_ATTRIBUTE_DIRECTORY, ref shinfo,
+			SHGetFileInfo(folder, FILE_ATTRIBUTE_DIRECTORY, ref shinfo,
 				(uint)Marshal.SizeOf(shinfo), (uint)flags);
 
 
@@ -134,16 +133,14 @@ namespace JalneRex
 			
 			SHFILEINFO shinfo = new SHFILEINFO();
 			SHGetFileInfoConstants flags = SHGetFileInfoConstants.SHGFI_ICON ;
-			flags = SHGetFileInfoConstants.SHGFI_ICON ;
 			if (iconSize == IconSize.Small)
 				flags = flags | SHGetFileInfoConstants.SHGFI_SMALLICON;
 			else
 				if (iconSize == IconSize.System)
 					flags = flags | SHGetFileInfoConstants.SHGFI_SHELLICONSIZE;
-			IntPtr icon;
 
 			// SHGFI_ICON alone, for IconSize.Large, requests the large icon.
-			icon = SHGetFileInfo(file, 0, ref shinfo,
+			SHGetFileInfo(file, 0, ref shinfo,
 				(uint)Marshal.SizeOf(shinfo), (uint)flags);
 
 

@@ -107,10 +107,9 @@ namespace JalneRex
 		#endregion
 		public static System.Drawing.Icon GetSmallIcon(string fileName)
 		{
-			IntPtr icon;
 			SHFILEINFO shinfo = new SHFILEINFO();
 
-			icon = SHGetFileInfo(fileName, 0, ref shinfo, (uint)Marshal.SizeOf(shinfo),
+			SHGetFileInfo(fileName, 0, ref shinfo, (uint)Marshal.SizeOf(shinfo),
 				SHGFI_ICON | SHGFI_SMALLICON);
 
 			// The icon handle comes from the filled struct, not from the return value. The clone
@@ -123,11 +122,10 @@ namespace JalneRex
 
 		public static System.Drawing.Icon GetLargeIcon(string fileName)
 		{
-			IntPtr icon;
 			SHFILEINFO shinfo = new SHFILEINFO();
 
 			// SHGFI_LARGEICON is zero, so SHGFI_ICON alone asks for the large icon.
-			icon = SHGetFileInfo(fileName, 0, ref shinfo, (uint)Marshal.SizeOf(shinfo),
+			SHGetFileInfo(fileName, 0, ref shinfo, (uint)Marshal.SizeOf(shinfo),
 				SHGFI_ICON);
 
 			Icon image = (Icon)Icon.FromHandle(shinfo.hIcon).Clone();
@@ -142,7 +140,7 @@ namespace JalneRex
 		/// </summary>
 		public static bool IS_INTRESOURCE(IntPtr value)
 		{
-			if (((uint)(System.IntPtr)value)> 0xFFFF)
+			if (((uint)value)> 0xFFFF)
 				return false;
 			else 
 				return true;
@@ -155,7 +153,7 @@ namespace JalneRex
 		public static uint GET_RESOURCE_ID(IntPtr value)
 		{
 			if (IS_INTRESOURCE(value))
-				return ((uint)(System.IntPtr)value);
+				return ((uint)value);
 			else
 				throw new NotSupportedException("value is not an ID!");
 		}
